@@ -102,11 +102,14 @@ Public Class UpdateMain
         Dim webc As New WebClient()
         Dim bdata As String
         Try
+            connectinternet()
             bdata = webc.DownloadString(updatepath)
         Catch ex As WebException
             Return "INETERR"
         Catch ex As ArgumentException
             Return "DATAERR"
+        Finally
+            disconnectinternet()
         End Try
         Dim SData() As String = bdata.Trim.Split(","c)
         If SData.Length < 7 Then Return "DATAERR"
