@@ -6,9 +6,9 @@ Public Class UpdateMainTests
         Return name
     End Function
 
-    Private Function Checker(ByVal info As String) As UpdateMain
+    Private Function Updater(ByVal address As String) As UpdateMain
         Dim up As New UpdateMain
-        up.LoadData(New String() {"ID", "App", "1.0", Temp(info)})
+        up.LoadData(New String() {"ID", "App", "1.0", address})
         Return up
     End Function
 
@@ -25,7 +25,7 @@ Public Class UpdateMainTests
 
     <Fact>
     Public Sub CheckUpdateAnswersByTheUpdateInformation()
-        Dim up As UpdateMain = Checker("2.0,http://127.0.0.1/app.zip,setup.exe,/s,False,概要,zip,メッセージ,iwe,hash,False" & vbCrLf)
+        Dim up As UpdateMain = Updater(Temp("2.0,http://127.0.0.1/app.zip,setup.exe,/s,False,概要,zip,メッセージ,iwe,hash,False" & vbCrLf))
         Assert.Equal("", up.CheckUpdate())
         Assert.Equal("2.0", up.Newver)
         Assert.Equal("概要", up.Gaiyo)
@@ -34,9 +34,9 @@ Public Class UpdateMainTests
         Assert.Equal("メッセージ", up.Upmsg)
         Assert.Equal("iwe", up.Upiwe)
 
-        Assert.Equal("NOUPDATE", Checker("1.0,a,b,c,True,d,zip").CheckUpdate())
+        Assert.Equal("NOUPDATE", Updater(Temp("1.0,a,b,c,True,d,zip")).CheckUpdate())
 
-        up = Checker("1.0,a,b,c,True,d,zip,,,,," & Temp("3.0,a,b,c,True,d,zip"))
+        up = Updater(Temp("1.0,a,b,c,True,d,zip,,,,," & Temp("3.0,a,b,c,True,d,zip")))
         Assert.Equal("Found", up.CheckUpdate())
         Assert.Equal("", up.CheckUpdate())
         Assert.Equal("3.0", up.Newver)
@@ -44,11 +44,9 @@ Public Class UpdateMainTests
 
     <Fact>
     Public Sub CheckUpdateAnswersErrors()
-        Assert.Equal("DATAERR", Checker("2.0,a,b,c,True,d").CheckUpdate())
-        Assert.Equal("DATAERR", Checker("2.0,a,b,c,notbool,d,zip").CheckUpdate())
-        Dim up As New UpdateMain
-        up.LoadData(New String() {"ID", "App", "1.0", "http://127.0.0.1:1/info.txt"})
-        Assert.Equal("INETERR", up.CheckUpdate())
+        Assert.Equal("DATAERR", Updater(Temp("2.0,a,b,c,True,d")).CheckUpdate())
+        Assert.Equal("DATAERR", Updater(Temp("2.0,a,b,c,notbool,d,zip")).CheckUpdate())
+        Assert.Equal("INETERR", Updater("http://127.0.0.1:1/info.txt").CheckUpdate())
     End Sub
 
     <Fact>
@@ -63,8 +61,7 @@ Public Class UpdateMainTests
                                                       during = ServicePointManager.ServerCertificateValidationCallback
                                                   End Using
                                               End Sub)
-        Dim up As New UpdateMain
-        up.LoadData(New String() {"ID", "App", "1.0", "http://127.0.0.1:" & CType(listener.LocalEndpoint, IPEndPoint).Port & "/info.txt"})
+        Dim up As UpdateMain = Updater("http://127.0.0.1:" & CType(listener.LocalEndpoint, IPEndPoint).Port & "/info.txt")
         ServicePointManager.ServerCertificateValidationCallback = lenient
         Try
             up.CheckUpdate()
