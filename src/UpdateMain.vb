@@ -5,7 +5,7 @@ Imports System.IO
 Public Class UpdateMain
 #Region "証明書の確認"
     'イベントハンドラの作成
-    Private olds As System.Net.Security.RemoteCertificateValidationCallback
+    Private olds As RemoteCertificateValidationCallback
     Public Shared Function OnRemoteCertificateValidationCallback( _
         ByVal sender As Object, ByVal certificate As X509Certificate, _
         ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
@@ -121,7 +121,7 @@ Public Class UpdateMain
 
         Dim uf As String = ""
 
-        If (SData(0) = m_ver) Then
+        If SData(0) = m_ver Then
             uf = "NOUPDATE"
         End If
         m_newver = SData(0)
